@@ -4,7 +4,8 @@ Imports System.Threading
 ' Drives the real Form1 with the stand-ins that test.sh sets up: the mod's site on http_proxy, the
 ' Minecraft install in XDG_CONFIG_HOME, laid anew from TF2_PRISTINE for each test, and the working
 ' folder TF2_WORK with drive C:'s Minecraft_Backup. Message boxes that appear are recorded in
-' Messages and answered with the button given in Answers for the start of their text.
+' Messages and answered with the button given in Answers for the start of their text, else with their
+' last button.
 Public Class Installer
     Implements IDisposable
 
@@ -76,8 +77,9 @@ Public Class Installer
                 Dim text As String = CStr(Field(box, "msgbox_text"))
                 If seen.Add(box) Then Messages.Add(text)
                 Dim answer = Answers.FirstOrDefault(Function(a) text.StartsWith(a.Key)).Value
-                Dim button = CType(Field(box, "buttons"), Button()).FirstOrDefault(Function(b) b IsNot Nothing AndAlso b.Text = answer)
-                If button IsNot Nothing Then box.BeginInvoke(New MethodInvoker(AddressOf button.PerformClick))
+                Dim buttons = CType(Field(box, "buttons"), Button()).Where(Function(b) b IsNot Nothing)
+                Dim button = If(buttons.FirstOrDefault(Function(b) b.Text = answer), buttons.Last())
+                box.BeginInvoke(New MethodInvoker(AddressOf button.PerformClick))
             ElseIf box.GetType().Name = "DialogForm" AndAlso BackupToSelect IsNot Nothing Then
                 Dim dialog As Object = Field(box, "owner")
                 CType(Field(dialog, "fileNameComboBox"), ComboBox).Text = BackupToSelect
