@@ -4,15 +4,13 @@
 Public Class JobTests
 
     Private Shared ReadOnly Jar As String = Path.Combine(Installer.Minecraft, "bin", "minecraft.jar")
-    Private Shared ReadOnly CachedMod As String = Path.Combine(Installer.ModTemp, "TF2Mod1.4.2.zip")
-
     Private Shared Function Entries(zip As String) As List(Of String)
         Using archive As New ZipFile(zip)
             Return archive.Cast(Of ZipEntry).Select(Function(e) e.Name).ToList()
         End Using
     End Function
 
-    Private Shared Sub Install(run As Installer, backup As String)
+    Friend Shared Sub Install(run As Installer, backup As String)
         run.Answers("Backup Minecraft before installing?") = backup
         run.Answers("Team Fortress 2 Mod Installed") = "OK"
         run.Click("Button1")
@@ -42,8 +40,8 @@ Public Class JobTests
             run.Show()
             run.Pump(Function() run.Find(Of Button)("Button1").Enabled)
             Assert.Equal("Team Fortress 2 1.2 for Minecraft 1.4.2", run.Find(Of Label)("Label4").Text)
-            run.Pump(Function() File.Exists(CachedMod & ".txt"))
-            Assert.Equal("1.2", File.ReadAllText(CachedMod & ".txt"))
+            run.Pump(Function() File.Exists(Installer.CachedMod & ".txt"))
+            Assert.Equal("1.2", File.ReadAllText(Installer.CachedMod & ".txt"))
         End Using
     End Sub
 
@@ -131,7 +129,7 @@ Public Class JobTests
             Dim forge = Path.Combine(Installer.AppData, "brivanor", "mod_prerequisites", "forge-1.4.2.zip")
             Directory.CreateDirectory(Installer.ModTemp)
             Directory.CreateDirectory(Path.GetDirectoryName(forge))
-            File.WriteAllBytes(CachedMod, New Byte(200) {})
+            File.WriteAllBytes(Installer.CachedMod, New Byte(200) {})
             File.WriteAllBytes(forge, New Byte(200) {})
             Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TeamFortress2ModInstaller.exe")
             Dim first = Diagnostics.Process.Start(New ProcessStartInfo("mono", """" & exe & """") With {.UseShellExecute = False})
@@ -143,7 +141,7 @@ Public Class JobTests
                 XDo("search --sync --onlyvisible --name ""^OK$"" mousemove --window %1 5 5 click 1")
                 Assert.True(first.WaitForExit(30000))
                 XDo("search --sync --onlyvisible --name ""^Team Fortress 2 Mod Installer$""")
-                Assert.False(File.Exists(CachedMod))
+                Assert.False(File.Exists(Installer.CachedMod))
                 Assert.False(File.Exists(forge))
                 Assert.True(File.Exists(Path.Combine(Installer.Work, "ICSharpCode.SharpZipLib.dll")))
             Finally
@@ -195,8 +193,6 @@ End Class
 
 Public Class BranchTests
 
-    Private Shared ReadOnly CachedMod As String = Path.Combine(Installer.ModTemp, "TF2Mod1.4.2.zip")
-
     <Fact>
     Public Sub SiteUnreachableSaysSoOrInstallsFromCachedZip()
         Dim proxy = Net.WebRequest.DefaultWebProxy
@@ -210,7 +206,7 @@ Public Class BranchTests
             End Using
             Using run As New Installer
                 Directory.CreateDirectory(Installer.ModTemp)
-                File.WriteAllText(CachedMod, "cached mod zip")
+                File.WriteAllText(Installer.CachedMod, "cached mod zip")
                 run.Show()
                 run.Pump(Function() run.Find(Of Button)("Button1").Enabled)
                 Assert.False(run.Find(Of Label)("Label2").Visible)
@@ -243,11 +239,11 @@ Public Class BranchTests
     Public Sub ChangedModVersionDropsCachedZip()
         Using run As New Installer
             Directory.CreateDirectory(Installer.ModTemp)
-            File.WriteAllBytes(CachedMod, New Byte(200) {})
-            File.WriteAllText(CachedMod & ".txt", "1.1")
+            File.WriteAllBytes(Installer.CachedMod, New Byte(200) {})
+            File.WriteAllText(Installer.CachedMod & ".txt", "1.1")
             run.Show()
-            run.Pump(Function() File.ReadAllText(CachedMod & ".txt") = "1.2")
-            Assert.False(File.Exists(CachedMod))
+            run.Pump(Function() File.ReadAllText(Installer.CachedMod & ".txt") = "1.2")
+            Assert.False(File.Exists(Installer.CachedMod))
         End Using
     End Sub
 
@@ -275,11 +271,8 @@ Public Class BranchTests
                 patched.Add(New StaticDiskDataSource(jar), "fmlversion.properties")
                 patched.CommitUpdate()
             End Using
-            run.Answers("Backup Minecraft before installing?") = "No"
-            run.Answers("Team Fortress 2 Mod Installed") = "OK"
             run.Show()
-            run.Click("Button1")
-            run.PumpUntilMessage("Team Fortress 2 Mod Installed")
+            JobTests.Install(run, "No")
             Using patched As New ZipFile(jar)
                 Assert.NotNull(patched.GetEntry("tf2/Sentry.class"))
                 Assert.Null(patched.GetEntry("forge/Forge.class"))
