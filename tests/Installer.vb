@@ -12,6 +12,7 @@ Public Class Installer
     Public Shared ReadOnly AppData As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
     Public Shared ReadOnly Minecraft As String = Path.Combine(AppData, ".minecraft")
     Public Shared ReadOnly ModTemp As String = Path.Combine(AppData, "brivanor", "mod_temp")
+    Public Shared ReadOnly Prerequisites As String = Path.Combine(AppData, "brivanor", "mod_prerequisites")
     Public Shared ReadOnly CachedMod As String = Path.Combine(ModTemp, "TF2Mod1.4.2.zip")
     Public Shared ReadOnly Work As String = Environment.GetEnvironmentVariable("TF2_WORK")
     Public Shared ReadOnly Backups As String = Path.Combine(Work, "C:", "Minecraft_Backup")

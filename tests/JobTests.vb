@@ -3,7 +3,7 @@
 ' One test for each of the installer's jobs, then the branches they rest on.
 Public Class JobTests
 
-    Private Shared ReadOnly Jar As String = Path.Combine(Installer.Minecraft, "bin", "minecraft.jar")
+    Friend Shared ReadOnly Jar As String = Path.Combine(Installer.Minecraft, "bin", "minecraft.jar")
     Private Shared Function Entries(zip As String) As List(Of String)
         Using archive As New ZipFile(zip)
             Return archive.Cast(Of ZipEntry).Select(Function(e) e.Name).ToList()
@@ -53,12 +53,12 @@ Public Class JobTests
             Dim jarEntries = Entries(Jar)
             Assert.Subset(jarEntries.ToHashSet(), {"a.class", "TF2Mod.class", "tf2/Sentry.class", "fmlversion.properties", "forge/Forge.class", "aux.class"}.ToHashSet())
             Assert.DoesNotContain(jarEntries, Function(e) e.StartsWith("META-INF"))
-            Dim aux4 = Path.Combine(Installer.AppData, "brivanor", "mod_prerequisites", "AuxFix", "aux4.class")
+            Dim aux4 = Path.Combine(Installer.Prerequisites, "AuxFix", "aux4.class")
             Using patched As New ZipFile(Jar), aux = patched.GetInputStream(patched.GetEntry("aux.class")), copy As New MemoryStream
                 aux.CopyTo(copy)
                 Assert.Equal(File.ReadAllBytes(aux4), copy.ToArray())
             End Using
-            Assert.True(File.Exists(Path.Combine(Installer.AppData, "brivanor", "mod_prerequisites", "forge-1.4.2.zip")))
+            Assert.True(File.Exists(Path.Combine(Installer.Prerequisites, "forge-1.4.2.zip")))
             For Each copied In {"mods/TF2Mod.txt", "resources/tf2/sentry.ogg", "config/TF2Mod.cfg"}
                 Assert.True(File.Exists(Path.Combine(Installer.Minecraft, copied)), copied)
             Next
@@ -126,7 +126,7 @@ Public Class JobTests
     <Fact>
     Public Sub ResetInstallerDropsDownloadsAndRestarts()
         Using run As New Installer
-            Dim forge = Path.Combine(Installer.AppData, "brivanor", "mod_prerequisites", "forge-1.4.2.zip")
+            Dim forge = Path.Combine(Installer.Prerequisites, "forge-1.4.2.zip")
             Directory.CreateDirectory(Installer.ModTemp)
             Directory.CreateDirectory(Path.GetDirectoryName(forge))
             File.WriteAllBytes(Installer.CachedMod, New Byte(200) {})
@@ -265,15 +265,14 @@ Public Class BranchTests
     <Fact>
     Public Sub ForgeSkippedWhenJarHasIt()
         Using run As New Installer
-            Dim jar = Path.Combine(Installer.Minecraft, "bin", "minecraft.jar")
-            Using patched As New ZipFile(jar)
+            Using patched As New ZipFile(JobTests.Jar)
                 patched.BeginUpdate()
-                patched.Add(New StaticDiskDataSource(jar), "fmlversion.properties")
+                patched.Add(New StaticDiskDataSource(JobTests.Jar), "fmlversion.properties")
                 patched.CommitUpdate()
             End Using
             run.Show()
             JobTests.Install(run, "No")
-            Using patched As New ZipFile(jar)
+            Using patched As New ZipFile(JobTests.Jar)
                 Assert.NotNull(patched.GetEntry("tf2/Sentry.class"))
                 Assert.Null(patched.GetEntry("forge/Forge.class"))
             End Using
