@@ -11,6 +11,7 @@ fi
 export XDG_CONFIG_HOME=$run/test/appdata TF2_PRISTINE=$run/test/pristine TF2_WORK=$run/test/work TF2_SITE=$run/site
 rm -rf "$run/test"
 lay_minecraft "$TF2_PRISTINE"
+lay_trust "$TF2_PRISTINE"
 mkdir -p "$TF2_WORK"
 lay_drive_c "$TF2_WORK"
 dotnet build "$root/tests" --nologo -v q || exit 1

@@ -76,7 +76,7 @@ Public Class Form1
             If My.Computer.FileSystem.FileExists(System.Environment.CurrentDirectory & "\ICSharpCode.SharpZipLib.dll") = False Then
 
                 _Downloader = New WebFileDownloader
-                _Downloader.DownloadFileWithProgress("http://www.modhost.example/requisites/vital/ICSharpCode.SharpZipLib.dll", System.Environment.CurrentDirectory & "\ICSharpCode.SharpZipLib.dll")
+                _Downloader.DownloadFileWithProgress("https://files.modhost.example/req/ICSharpCode.SharpZipLib.dll", System.Environment.CurrentDirectory & "\ICSharpCode.SharpZipLib.dll")
 
                 Application.Restart()
 
@@ -154,30 +154,36 @@ Public Class Form1
     Sub backup()
 
         SyncLock "runner"
-            MsgBox("Depending on how many world saves you have and how big they are the backup might take a while. Please be Patient!")
+            Try
+                MsgBox("Depending on how many world saves you have and how big they are the backup might take a while. Please be Patient!")
 
-            If Not System.IO.Directory.Exists("C:\Minecraft_Backup\") Then
-                System.IO.Directory.CreateDirectory("C:\Minecraft_Backup\")
-            End If
+                If Not System.IO.Directory.Exists("C:\Minecraft_Backup\") Then
+                    System.IO.Directory.CreateDirectory("C:\Minecraft_Backup\")
+                End If
 
-            Me.Invoke(New MethodInvoker(AddressOf backup_pack))
-            Dim today As String = Format(Now, "dd-MM-yyyy")
-            Dim time As String = Format(Now, "Hmm")
+                Me.Invoke(New MethodInvoker(AddressOf backup_pack))
+                Dim today As String = Format(Now, "dd-MM-yyyy")
+                Dim time As String = Format(Now, "Hmm")
 
-            Dim todaynow As String = today & "@" & time
-            Dim backupname1 As String = backupname
+                Dim todaynow As String = today & "@" & time
+                Dim backupname1 As String = backupname
 
-            Me.Invoke(New MethodInvoker(AddressOf backup_removetga))
-            If My.Computer.FileSystem.FileExists(appdata & "\.minecraft\screenshots\" & "*.tga") Then Kill(appdata & "\.minecraft\screenshots\" & "*.tga")
+                Me.Invoke(New MethodInvoker(AddressOf backup_removetga))
+                If Dir(appdata & "\.minecraft\screenshots\" & "*.tga") <> "" Then Kill(appdata & "\.minecraft\screenshots\" & "*.tga")
 
-            Dim backuppath As String = "C:\Minecraft_Backup\" & todaynow & " (" & backupname1 & ").zip"
+                Dim backuppath As String = "C:\Minecraft_Backup\" & todaynow & " (" & backupname1 & ").zip"
 
-            Me.Invoke(New MethodInvoker(AddressOf backup_compressing))
-            Dim fz As New FastZip()
-            fz.CreateZip(backuppath, minecraft1Path, True, "")
-            MsgBox("A backup of your Minecraft has been created." & vbNewLine & vbNewLine & "It can be found by going to C:\Minecraft_Backup")
+                Me.Invoke(New MethodInvoker(AddressOf backup_compressing))
+                Dim fz As New FastZip()
+                fz.CreateZip(backuppath, minecraft1Path, True, "")
+                MsgBox("A backup of your Minecraft has been created." & vbNewLine & vbNewLine & "It can be found by going to C:\Minecraft_Backup")
 
-            Me.Invoke(New MethodInvoker(AddressOf backup_done))
+                Me.Invoke(New MethodInvoker(AddressOf backup_done))
+            Catch ex As Exception
+                threadwork = False
+                Me.Invoke(New MethodInvoker(AddressOf install_error))
+                MsgBox(ex.Message)
+            End Try
 
         End SyncLock
     End Sub
@@ -221,7 +227,7 @@ Public Class Form1
 
                 End If
 
-                If forgetouse <> Nothing Then
+                If forgeversion <> Nothing Then
 
                     If My.Computer.FileSystem.DirectoryExists(forgetouse) = False Then
                         My.Computer.FileSystem.CreateDirectory(forgetouse)
@@ -540,7 +546,7 @@ Public Class Form1
 
             If Result = MsgBoxResult.Yes Then
 
-                If My.Computer.FileSystem.DirectoryExists(mods1Path) Then
+                If TextBox1.Text <> "" AndAlso My.Computer.FileSystem.DirectoryExists(mods1Path) Then
                     My.Computer.FileSystem.DeleteDirectory(mods1Path, FileIO.DeleteDirectoryOption.DeleteAllContents)
                     My.Computer.FileSystem.CreateDirectory(mods1Path)
 
@@ -603,9 +609,9 @@ Public Class Form1
             BackgroundWorker1.CancelAsync()
 
         Catch ex As Exception
-            Timer1.Enabled = False
+            Me.Invoke(New MethodInvoker(Sub() Timer1.Enabled = False))
 
-            Label4.Text = modIs & " " & mineccraftversion
+            Me.Invoke(New MethodInvoker(Sub() Label4.Text = modIs & " " & mineccraftversion))
 
             If My.Computer.FileSystem.FileExists(modtemp) Then
 
@@ -659,7 +665,7 @@ Public Class Form1
 
                 If tempp.Count > 3 Then
 
-                    forgeversion = tempp(3).Trim
+                    forgeversion = Path.GetFileName(tempp(3).Trim)
 
 
                 End If
@@ -752,7 +758,7 @@ Public Class Form1
             If My.Computer.FileSystem.FileExists(modtemp & ".txt") Then My.Computer.FileSystem.DeleteFile(modtemp & ".txt")
 
             If My.Computer.FileSystem.FileExists(System.Environment.CurrentDirectory & "\ICSharpCode.SharpZipLib.dll") = False Then
-                My.Computer.Network.DownloadFile("http://www.modhost.example/requisites/vital/ICSharpCode.SharpZipLib.dll", System.Environment.CurrentDirectory & "\ICSharpCode.SharpZipLib.dll", "", "", True, 2000, True)
+                My.Computer.Network.DownloadFile("https://files.modhost.example/req/ICSharpCode.SharpZipLib.dll", System.Environment.CurrentDirectory & "\ICSharpCode.SharpZipLib.dll", "", "", True, 2000, True)
             End If
 
             MsgBox("Reset Complete - Restart Installer")
@@ -824,30 +830,34 @@ Public Class Form1
 #End Region
 #Region "AuxFix"
     Private Sub AuxFixDelete()
+        Dim zf1 As ICSharpCode.SharpZipLib.Zip.ZipFile = Nothing
         Try
-            Dim zf1 As New ICSharpCode.SharpZipLib.Zip.ZipFile(jarPath)
+            zf1 = New ICSharpCode.SharpZipLib.Zip.ZipFile(jarPath)
             zf1.BeginUpdate()
             zf1.Delete("aux.class")
             zf1.CommitUpdate()
             zf1.Close()
         Catch ex As Exception
-
+            If zf1 IsNot Nothing Then zf1.Close()
         End Try
     End Sub
 
     Private Sub AuxFixAdd()
 
+        Dim zf1 As ICSharpCode.SharpZipLib.Zip.ZipFile = Nothing
         Try
 
-            Dim zf1 As New ICSharpCode.SharpZipLib.Zip.ZipFile(jarPath)
+            zf1 = New ICSharpCode.SharpZipLib.Zip.ZipFile(jarPath)
             zf1.BeginUpdate()
             zf1.Add(auxpath, "aux.class")
             zf1.CommitUpdate()
             zf1.Close()
 
         Catch ex As Exception
+            If zf1 IsNot Nothing Then zf1.Close()
             MsgBox("Cannot add aux.class! Please make sure minecraft is closed the try installing again!!")
             If My.Computer.FileSystem.FileExists(auxpath) Then My.Computer.FileSystem.DeleteFile(auxpath)
+            Throw
         End Try
 
     End Sub

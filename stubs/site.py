@@ -1,16 +1,26 @@
 # Stand-in for the mod's download site (www.modhost.example). The installer reaches it through
 # http_proxy, so each request names the whole URL ("GET http://www.modhost.example/path").
-# It serves the files under the folder it is given; a request for X.zip where folder X exists
-# gets that folder zipped. Anything else is a 404.
-# usage: python3 site.py FOLDER PORT
-import io, os, sys, zipfile
+# An https request comes as "CONNECT host:443"; the site then speaks TLS with the certificate it is
+# given and takes the request inside. It serves the files under the folder it is given, whatever the
+# host; a request for X.zip where folder X exists gets that folder zipped. Anything else is a 404.
+# usage: python3 site.py FOLDER PORT CERTIFICATE KEY
+import io, os, ssl, sys, zipfile
 from http.server import BaseHTTPRequestHandler, ThreadingHTTPServer
 from urllib.parse import unquote, urlsplit
 
 root = os.path.abspath(sys.argv[1])
+tls = ssl.SSLContext(ssl.PROTOCOL_TLS_SERVER)
+tls.load_cert_chain(sys.argv[3], sys.argv[4])
 
 
 class Site(BaseHTTPRequestHandler):
+    def do_CONNECT(self):
+        self.send_response(200)
+        self.end_headers()
+        self.connection = tls.wrap_socket(self.connection, server_side=True)
+        self.rfile, self.wfile = self.connection.makefile('rb'), self.connection.makefile('wb', 0)
+        self.close_connection = False
+
     def do_GET(self):
         path = os.path.normpath(os.path.join(root, unquote(urlsplit(self.path).path).lstrip('/')))
         if not path.startswith(root + os.sep):

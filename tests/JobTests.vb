@@ -62,7 +62,7 @@ Public Class JobTests
             For Each copied In {"mods/TF2Mod.txt", "resources/tf2/sentry.ogg", "config/TF2Mod.cfg"}
                 Assert.True(File.Exists(Path.Combine(Installer.Minecraft, copied)), copied)
             Next
-            Assert.Equal(File.ReadAllBytes(Path.Combine(Installer.Site, "requisites", "vital", "ICSharpCode.SharpZipLib.dll")), File.ReadAllBytes(Path.Combine(Installer.Work, "ICSharpCode.SharpZipLib.dll")))
+            Assert.Equal(File.ReadAllBytes(Path.Combine(Installer.Site, "req", "ICSharpCode.SharpZipLib.dll")), File.ReadAllBytes(Path.Combine(Installer.Work, "ICSharpCode.SharpZipLib.dll")))
         End Using
     End Sub
 
@@ -78,6 +78,19 @@ Public Class JobTests
             Dim backedUp = Entries(backup)
             Assert.Subset(backedUp.ToHashSet(), {"bin/minecraft.jar", "mods/OtherMod.txt", "config/OtherMod.cfg"}.ToHashSet())
             Assert.DoesNotContain("mods/TF2Mod.txt", backedUp)
+        End Using
+        'a file the game holds stops the backup: the installer says so and no install is left running
+        Using run As New Installer
+            run.Answers("Backup Minecraft before installing?") = "Yes"
+            Dim form = run.Show()
+            Using File.Open(Path.Combine(Installer.Minecraft, "config", "OtherMod.cfg"), FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+                run.Click("Button1")
+                run.Pump(Function() run.Messages.Count = 3)
+            End Using
+            run.Pump(Function() Not run.Find(Of Label)("Label2").Visible)
+            form.Close()
+            Assert.True(form.IsDisposed)
+            Assert.Equal(3, run.Messages.Count)
         End Using
     End Sub
 
@@ -259,24 +272,38 @@ Public Class BranchTests
             run.Answers("Restore Aborted.") = "OK"
             run.Click("Button2")
             Assert.Equal({"Please select a backup before trying to restore.", "Restore Aborted."}, run.Messages.Where(Function(m) Not m.StartsWith("Are you sure")))
+            Assert.True(File.Exists(Path.Combine(Installer.Minecraft, "mods", "OtherMod.txt")))
         End Using
     End Sub
 
     <Fact>
-    Public Sub ForgeSkippedWhenJarHasIt()
+    Public Sub ForgeSkippedWhenJarHasItOrSiteNamesNone()
+        Dim installsWithoutForge = Sub(run As Installer)
+                                       run.Show()
+                                       JobTests.Install(run, "No")
+                                       Using patched As New ZipFile(JobTests.Jar)
+                                           Assert.NotNull(patched.GetEntry("tf2/Sentry.class"))
+                                           Assert.Null(patched.GetEntry("forge/Forge.class"))
+                                       End Using
+                                   End Sub
         Using run As New Installer
             Using patched As New ZipFile(JobTests.Jar)
                 patched.BeginUpdate()
                 patched.Add(New StaticDiskDataSource(JobTests.Jar), "fmlversion.properties")
                 patched.CommitUpdate()
             End Using
-            run.Show()
-            JobTests.Install(run, "No")
-            Using patched As New ZipFile(JobTests.Jar)
-                Assert.NotNull(patched.GetEntry("tf2/Sentry.class"))
-                Assert.Null(patched.GetEntry("forge/Forge.class"))
-            End Using
+            installsWithoutForge(run)
         End Using
+        Dim versionLine = Path.Combine(Installer.Site, "mods", "1.4.2", "TF2Mod1.4.2.txt")
+        Dim served = File.ReadAllText(versionLine)
+        File.WriteAllText(versionLine, served.Replace(" forge-1.4.2.zip", ""))
+        Try
+            Using run As New Installer
+                installsWithoutForge(run)
+            End Using
+        Finally
+            File.WriteAllText(versionLine, served)
+        End Try
     End Sub
 
 End Class
