@@ -231,18 +231,26 @@ Public Class BranchTests
 
     <Fact>
     Public Sub NewerInstallerOpensItsPage()
+        WithVersionLine("v1 ", "v2 ",
+            Sub()
+                Using run As New Installer
+                    Directory.CreateDirectory(Installer.ModTemp)
+                    run.Answers("There is an updated installer") = "Yes"
+                    run.Show()
+                    run.PumpUntilMessage("There is an updated installer")
+                    run.Pump(Function() Installer.OpenedFiles().Length > 0)
+                    Assert.Equal("http://www.modhost.example/installers/TF2Mod1.4.2/", Installer.OpenedFiles().Single())
+                End Using
+            End Sub)
+    End Sub
+
+    ' runs test while the site serves its version line with part replaced by changed
+    Private Shared Sub WithVersionLine(part As String, changed As String, test As Action)
         Dim versionLine = Path.Combine(Installer.Site, "mods", "1.4.2", "TF2Mod1.4.2.txt")
         Dim served = File.ReadAllText(versionLine)
-        File.WriteAllText(versionLine, served.Replace("v1 ", "v2 "))
+        File.WriteAllText(versionLine, served.Replace(part, changed))
         Try
-            Using run As New Installer
-                Directory.CreateDirectory(Installer.ModTemp)
-                run.Answers("There is an updated installer") = "Yes"
-                run.Show()
-                run.PumpUntilMessage("There is an updated installer")
-                run.Pump(Function() Installer.OpenedFiles().Length > 0)
-                Assert.Equal("http://www.modhost.example/installers/TF2Mod1.4.2/", Installer.OpenedFiles().Single())
-            End Using
+            test()
         Finally
             File.WriteAllText(versionLine, served)
         End Try
@@ -294,16 +302,12 @@ Public Class BranchTests
             End Using
             installsWithoutForge(run)
         End Using
-        Dim versionLine = Path.Combine(Installer.Site, "mods", "1.4.2", "TF2Mod1.4.2.txt")
-        Dim served = File.ReadAllText(versionLine)
-        File.WriteAllText(versionLine, served.Replace(" forge-1.4.2.zip", ""))
-        Try
-            Using run As New Installer
-                installsWithoutForge(run)
-            End Using
-        Finally
-            File.WriteAllText(versionLine, served)
-        End Try
+        WithVersionLine(" forge-1.4.2.zip", "",
+            Sub()
+                Using run As New Installer
+                    installsWithoutForge(run)
+                End Using
+            End Sub)
     End Sub
 
 End Class
