@@ -8,7 +8,7 @@ Imports System.Threading
 
 
 Public Class Form1
-    Dim appdata As String = (Environment.GetFolderPath((Environment.SpecialFolder.ApplicationData)))
+    Dim appdata As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
     Dim jarPath As String = appdata & "\.minecraft\bin\minecraft.jar"
     Dim savePath As String = appdata & "\.minecraft\bin\backups\temp\Minecraft_jar\"
     Dim jarNewPath As String = appdata & "\.minecraft\bin\backups\temp\minecraft.jar"
@@ -166,12 +166,11 @@ Public Class Form1
                 Dim time As String = Format(Now, "Hmm")
 
                 Dim todaynow As String = today & "@" & time
-                Dim backupname1 As String = backupname
 
                 Me.Invoke(New MethodInvoker(AddressOf backup_removetga))
                 If Dir(appdata & "\.minecraft\screenshots\" & "*.tga") <> "" Then Kill(appdata & "\.minecraft\screenshots\" & "*.tga")
 
-                Dim backuppath As String = "C:\Minecraft_Backup\" & todaynow & " (" & backupname1 & ").zip"
+                Dim backuppath As String = "C:\Minecraft_Backup\" & todaynow & " (" & backupname & ").zip"
 
                 Me.Invoke(New MethodInvoker(AddressOf backup_compressing))
                 Dim fz As New FastZip()
@@ -536,10 +535,6 @@ Public Class Form1
 
 #Region "Restore"
     Private Sub Button2_Click(sender As System.Object, e As System.EventArgs) Handles Button2.Click
-        Dim appdataT As String = (Environment.GetFolderPath((Environment.SpecialFolder.ApplicationData)))
-        Dim minecraftDir As String = appdataT & "\.minecraft"
-        Dim rpath As String = ""
-
         Try
 
             Dim Result As MsgBoxResult = MsgBox("Are you sure you wish to restore to earlier backup?", MsgBoxStyle.YesNo)
@@ -561,9 +556,8 @@ Public Class Form1
                     Label3.Refresh()
 
                     Label3.Text = "Please Wait... Restoring"
-                    rpath = TextBox1.Text
                     Dim fz As New FastZip()
-                    fz.ExtractZip(rpath, minecraft1Path, "")
+                    fz.ExtractZip(TextBox1.Text, minecraft1Path, "")
 
                     Beep()
                     MsgBox("Your backup has been restored.")
@@ -605,7 +599,7 @@ Public Class Form1
             Dim web As New WebClient
 
             reader = web.DownloadString(aboutdownload) 'enter your file url here
-            BackgroundWorker1.ReportProgress(+100, reader) 'change 100 for percent to show at end
+            BackgroundWorker1.ReportProgress(100, reader) 'change 100 for percent to show at end
             BackgroundWorker1.CancelAsync()
 
         Catch ex As Exception
