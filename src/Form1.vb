@@ -25,7 +25,7 @@ Public Class Form1
     Dim configPath As String = appdata & "\.minecraft\config\"
     Dim minecraftBackup As String = "C:\Minecraft_Backup"
     Dim threadwork As Boolean
-    Dim tempp() As String
+    Dim versionFields() As String
     Dim version_info As String
     Dim modVersion_Installed As String
     Dim modVersion_new As String
@@ -36,7 +36,7 @@ Public Class Form1
     Dim modtemp As String = appdata & "\brivanor\mod_temp\TF2Mod1.4.2.zip"
     Dim version As String = "v1"
     Dim msgboxname As String = modIs & " Mod Installed"
-    Dim mineccraftversion As String = " for Minecraft 1.4.2"
+    Dim minecraftversion As String = " for Minecraft 1.4.2"
     Dim backupname As String = "Before Installing " & modIs
 
     Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
@@ -605,7 +605,7 @@ Public Class Form1
         Catch ex As Exception
             Me.Invoke(New MethodInvoker(Sub() Timer1.Enabled = False))
 
-            Me.Invoke(New MethodInvoker(Sub() Label4.Text = modIs & " " & mineccraftversion))
+            Me.Invoke(New MethodInvoker(Sub() Label4.Text = modIs & " " & minecraftversion))
 
             If My.Computer.FileSystem.FileExists(modtemp) Then
 
@@ -653,18 +653,18 @@ Public Class Form1
             If version_info <> Nothing Then
 
                 Timer1.Enabled = False
-                tempp = version_info.Split(CType(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries)
+                versionFields = version_info.Split(CType(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries)
 
-                modVersion_new = tempp(2).Trim
+                modVersion_new = versionFields(2).Trim
 
-                If tempp.Count > 3 Then
+                If versionFields.Count > 3 Then
 
-                    forgeversion = Path.GetFileName(tempp(3).Trim)
+                    forgeversion = Path.GetFileName(versionFields(3).Trim)
 
 
                 End If
 
-                Label4.Text = modIs & " " & modVersion_new & mineccraftversion
+                Label4.Text = modIs & " " & modVersion_new & minecraftversion
 
                 If My.Computer.FileSystem.FileExists(modtemp) Then
 
@@ -704,11 +704,11 @@ Public Class Form1
                 End If
 
 
-                If tempp(0) = "" Then
+                If versionFields(0) = "" Then
                     Exit Sub
                 End If
 
-                If tempp(0) = version Then
+                If versionFields(0) = version Then
                     Exit Sub
                 End If
 
@@ -717,7 +717,7 @@ Public Class Form1
                 If appAuto = MsgBoxResult.Yes Then
                     Try
                         Dim updateUri As Uri = Nothing
-                        If Uri.TryCreate(tempp(1).Trim, UriKind.Absolute, updateUri) AndAlso (updateUri.Scheme = Uri.UriSchemeHttp OrElse updateUri.Scheme = Uri.UriSchemeHttps) Then
+                        If Uri.TryCreate(versionFields(1).Trim, UriKind.Absolute, updateUri) AndAlso (updateUri.Scheme = Uri.UriSchemeHttp OrElse updateUri.Scheme = Uri.UriSchemeHttps) Then
                             Process.Start(updateUri.AbsoluteUri)
                         End If
                     Catch ex As Exception
