@@ -22,7 +22,7 @@ Public Class JobTests
     Public Sub StartOpensTabsOrRefusesWithoutJar()
         Using run As New Installer
             run.Show(False)
-            Assert.Equal({"Install", "Restore", "Options"}, run.Find(Of TabControl)("Restore").TabPages.Cast(Of TabPage).Select(Function(p) p.Text))
+            Assert.Equal({"Install", "Restore", "Options"}, run.Find(Of TabControl)("TabControl1").TabPages.Cast(Of TabPage).Select(Function(p) p.Text))
         End Using
         Using run As New Installer
             File.Delete(Jar)
@@ -102,7 +102,7 @@ Public Class JobTests
             File.Delete(Path.Combine(Installer.Minecraft, "config", "OtherMod.cfg"))
             File.WriteAllText(Path.Combine(Installer.Minecraft, "mods", "New.txt"), "new")
             run.Show()
-            run.Find(Of TabControl)("Restore").SelectedIndex = 1
+            run.Find(Of TabControl)("TabControl1").SelectedIndex = 1
             run.Pump(Function() run.Find(Of Label)("Label5").Text = "C:\Minecraft_Backup")
             run.BackupToSelect = backup
             run.Click("Button4")
@@ -123,7 +123,7 @@ Public Class JobTests
             run.Answers("Mods Folder Cleared") = "OK"
             run.Answers("Config Folder Cleared") = "OK"
             run.Show()
-            run.Find(Of TabControl)("Restore").SelectedIndex = 2
+            run.Find(Of TabControl)("TabControl1").SelectedIndex = 2
             run.Click("Button7")
             run.Click("Button8")
             Assert.Empty(Directory.GetFileSystemEntries(Path.Combine(Installer.Minecraft, "mods")))
@@ -272,7 +272,7 @@ Public Class BranchTests
     Public Sub RestoreRefusesEmptyBoxAndNo()
         Using run As New Installer
             run.Show()
-            run.Find(Of TabControl)("Restore").SelectedIndex = 1
+            run.Find(Of TabControl)("TabControl1").SelectedIndex = 1
             run.Answers("Are you sure") = "Yes"
             run.Answers("Please select a backup") = "OK"
             run.Click("Button2")
